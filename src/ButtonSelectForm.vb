@@ -64,7 +64,7 @@ Public Class ButtonSelectForm
                 pnl = New Panel
                 pnl.AutoScroll = True
                 ' Leave room for the vertical scrollbar so the buttons are not hidden under it.
-                width = CInt((Me.ClientSize.Width - CEFunctions.GetSystemMetrics(CEFunctions.SM_CXVSCROLL)) / cols)
+                width = CInt((Me.ClientSize.Width - CEFunctions.GetSystemMetrics(CEFunctions.SystemMetric.SM_CXVSCROLL)) / cols)
                 ' The panel shows one row fewer, leaving the bottom row for the next-page button.
                 pnl.Height = (rowHeight - 1) * height
                 pnl.Width = Me.Width

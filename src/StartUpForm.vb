@@ -56,7 +56,7 @@ Public Class StartUpForm
         End If
 
         ' The database file lives next to the executable.
-        mDatabaseFile = Path.GetDirectoryName(Assembly.GetExecutingAssembly.GetName.CodeBase()) & "\Database.sdf"
+        mDatabaseFile = Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location) & "\Database.sdf"
 
         ' kontrollere at filen finnes.
         CheckDatabase(mDatabaseFile)

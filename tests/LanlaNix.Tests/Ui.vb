@@ -10,7 +10,7 @@ Public Module Ui
 
     Private ReadOnly Answers As New Queue(Of KeyValuePair(Of String, Action(Of Form)))
     Private ReadOnly Problems As New List(Of String)
-    Private WithEvents Ticker As New Timer With {.Interval = 20}
+    Private ReadOnly Ticker As Timer = NewTicker()
     Private mWaiting As DateTime = DateTime.Now
 
     ''' <summary>A clean start: no database, no open forms, nothing expected.</summary>
@@ -52,13 +52,26 @@ Public Module Ui
         Assert.Empty(Answers.Select(Function(a) a.Key))
     End Sub
 
-    Private Sub Ticker_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Ticker.Tick
+    Private Function NewTicker() As Timer
+        Dim t As New Timer With {.Interval = 20}
+        AddHandler t.Tick, AddressOf Tick
+        Return t
+    End Function
+
+    ''' <summary>Answers the top modal dialog. A dialog the answer opens is answered by a ticker of its own.</summary>
+    Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
         Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)
         If top Is Nothing Then
             mWaiting = DateTime.Now
         ElseIf Answers.Count > 0 AndAlso (Answers.Peek().Key = top.Text OrElse Answers.Peek().Key = top.Name) Then
             mWaiting = DateTime.Now
-            Answers.Dequeue().Value.Invoke(top)
+            Dim inner As Timer = NewTicker()
+            inner.Start()
+            Try
+                Answers.Dequeue().Value.Invoke(top)
+            Finally
+                inner.Dispose()
+            End Try
         ElseIf (DateTime.Now - mWaiting).TotalSeconds > 5 Then
             Problems.Add("Unexpected dialog '" & top.Text & "': " & Said(top))
             top.DialogResult = DialogResult.Cancel

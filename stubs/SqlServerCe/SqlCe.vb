@@ -34,8 +34,9 @@ Namespace System.Data.SqlServerCe
 
         Friend Sqlite As SqliteConnection
 
+        ''' <summary>In SQLite's WAL journal mode, as in SQL CE, a reader left open does not keep other connections from writing.</summary>
         Public Sub New(ByVal connectionString As String)
-            Sqlite = New SqliteConnection("Data Source=" & FileOf(connectionString) & ";FailIfMissing=True;Default Timeout=10")
+            Sqlite = New SqliteConnection("Data Source=" & FileOf(connectionString) & ";FailIfMissing=True;Default Timeout=10;Journal Mode=WAL")
         End Sub
 
         ''' <summary>The file of "Data Source=...", with the device's backslashes as this machine's separator.</summary>

@@ -374,6 +374,9 @@ ScanAgain:
                                 Exit Sub
                             End Try
                             mRegistrations.Insert(0, New Registration(artId, sizeColorId, artNo, artName, nameToDisplay, mSignFactor * count))
+                            ' Mono's DataGrid fails on the first row added to a bound empty list, so an empty
+                            ' list is bound only once it has its first line.
+                            Me.DataGrid1.DataSource = mRegistrations
                         End If
 
                         ' Only a plain single-unit scan allows the next scan to be merged and
@@ -643,7 +646,7 @@ EmptyScan:
         style.GridColumnStyles.Add(col)
 
         Me.DataGrid1.TableStyles.Add(style)
-        Me.DataGrid1.DataSource = mRegistrations
+        If mRegistrations.Count > 0 Then Me.DataGrid1.DataSource = mRegistrations
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click

@@ -1,0 +1,64 @@
+Imports System.Diagnostics
+
+''' <summary>Jobs 12 and 13: the update check and the file download, against the stock service
+''' stand-in started on a free port, serving a folder of its own, with 1.2.0.0 as the latest version.</summary>
+Public Class StockServiceTests
+    Implements IDisposable
+
+    Private ReadOnly mFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "lanlanix-stock-" & Guid.NewGuid().ToString("N"))).FullName
+    Private ReadOnly mProcess As Process
+    Private ReadOnly mUrl As String
+
+    Public Sub New()
+        Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        free.Start()
+        Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
+        free.Stop()
+        Dim info As New ProcessStartInfo("mono", String.Format("StockService.exe {0} ""{1}"" 1.2.0.0", port, mFolder))
+        info.WorkingDirectory = ProgramFolder
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        mProcess = Process.Start(info)
+        mProcess.StandardOutput.ReadLine()
+        mUrl = "http://127.0.0.1:" & port & "/"
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mProcess.Kill()
+        mProcess.WaitForExit()
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAvailiableAnswersWhetherANewerVersionExists()
+        Dim service As New no.galderel.www.ALTALIOStock With {.Url = mUrl & "webservices/stock.asmx"}
+        Assert.True(service.UpdateAvailiable("1.1.9.0"))
+        Assert.False(service.UpdateAvailiable("1.2.0.0"))
+        Assert.True(service.EndUpdateAvailiable(service.BeginUpdateAvailiable("1.0.0.5", Nothing, Nothing)))
+        Assert.False(service.EndUpdateAvailiable(service.BeginUpdateAvailiable("2.0", Nothing, Nothing)))
+        Assert.Throws(Of Web.Services.Protocols.SoapException)(Function() service.UpdateAvailiable("ny"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadFileFetchesTheServedFileWithProgressOrSaysWhyNot()
+        Dim content(9999) As Byte
+        Call New Random(7).NextBytes(content)
+        File.WriteAllBytes(Path.Combine(mFolder, "LanlaNix.cab"), content)
+        Dim local As String = Path.Combine(mFolder, "hentet.cab")
+        Dim progress As New List(Of Integer)
+        Dim record As CEFunctions.DownloadFileProgressEventHandler = Sub(p) progress.Add(p)
+        AddHandler CEFunctions.DownloadFileProgress, record
+        Try
+            Assert.True(CEFunctions.DownloadFile(local, mUrl & "LanlaNix.cab"))
+        Finally
+            RemoveHandler CEFunctions.DownloadFileProgress, record
+        End Try
+        Assert.Equal("Oppdatering hentet ned", CEFunctions.DownloadFileResult)
+        Assert.Equal(content, File.ReadAllBytes(local))
+        Assert.Equal(100, progress.Last())
+        Assert.Equal(progress.OrderBy(Function(p) p), progress)
+
+        Assert.False(CEFunctions.DownloadFile(Path.Combine(mFolder, "mangler.cab"), mUrl & "mangler.cab"))
+        Assert.StartsWith("Kunne ikke hente ned oppdatering (", CEFunctions.DownloadFileResult)
+    End Sub
+End Class

@@ -45,6 +45,19 @@ Public Class StartTests
         ' The loopback adapter is found, but its address is all zero.
         Assert.Null(CEFunctions.GetFirstMacAddress(CEFunctions.AdapterType.MIB_IF_TYPE_LOOPBACK, False))
     End Sub
+
+    ''' <summary>Job 14: the device calls reach the device stand-in (a missing export would throw).</summary>
+    <Fact>
+    Public Sub DeviceCallsRunThroughTheDeviceStandIn()
+        Assert.Matches("^[0-9A-F]{8}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]*$", CEFunctions.GetDeviceID())
+        Assert.Equal(CEFunctions.GetDeviceID(), CEFunctions.GetDeviceID())
+        Assert.True(CEFunctions.GetSystemMetrics(CEFunctions.SystemMetric.SM_CXVSCROLL) > 0)
+        CEFunctions.Beep(CEFunctions.BeepType.BeepError)
+        CEFunctions.ShowKeyboard()
+        CEFunctions.HideKeyboard()
+        CEFunctions.HideTaskbar()
+        CEFunctions.ShowTaskbar()
+    End Sub
 End Class
 
 ''' <summary>Job 3: the setup dialog F3 opens edits the Setup row that fetch, send and Form1 read.</summary>

@@ -469,6 +469,8 @@ NoScan:
                 mCountMode = False
         End Select
 EmptyScan:
+        ' Mono's DataGrid takes the focus when it shows an added line; scans and quantities are typed here.
+        Me.TextBox1.Focus()
     End Sub
 
     Private Sub UpdateCount(ByVal id As Integer, ByVal count As Decimal)

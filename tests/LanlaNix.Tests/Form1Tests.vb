@@ -170,6 +170,7 @@ Public Class Form1Tests
         Scan(frm, "1004")
         Scan(frm, "1004")
         Scan(frm, "1004")
+        Assert.True(Named(Of TextBox)(frm, "TextBox1").Focused)
         Assert.Equal("Antall tastet", Scan(frm, "5"))
         Scan(frm, "1001")
         Assert.Equal("Vare ikke funnet", Scan(frm, "11"))

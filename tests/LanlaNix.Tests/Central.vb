@@ -1,22 +1,15 @@
 Imports System.Data.SqlClient
-Imports System.Diagnostics
 
 ''' <summary>The central SQL Server stand-in, started for one test on a free port, with its own data
 ''' folder holding central.db made from the shipped schema.sql and sample.sql.</summary>
 Public Class Central
-    Implements IDisposable
+    Inherits StandIn
 
-    Private ReadOnly mProcess As Process
-    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "lanlanix-central-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Server As String
 
     Public Sub New()
-        Dim info As New ProcessStartInfo("mono", String.Join(" ", {"CentralServer.exe", "0", mFolder, "central.db", "schema.sql", "sample.sql"}.Select(Function(a) """" & a & """")))
-        info.WorkingDirectory = ProgramFolder
-        info.UseShellExecute = False
-        info.RedirectStandardOutput = True
-        mProcess = Process.Start(info)
-        Server = "127.0.0.1," & mProcess.StandardOutput.ReadLine().Split(":"c).Last()
+        MyBase.New("CentralServer.exe", "0", "central.db", "schema.sql", "sample.sql")
+        Server = "127.0.0.1," & Listening.Split(":"c).Last()
     End Sub
 
     ''' <summary>Runs SQL on the stand-in through SqlClient, as the program talks to it.</summary>
@@ -34,10 +27,4 @@ Public Class Central
             Return rows
         End Using
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        mProcess.Kill()
-        mProcess.WaitForExit()
-        Directory.Delete(mFolder, True)
-    End Sub
 End Class

@@ -1,12 +1,9 @@
-Imports System.Diagnostics
-
 ''' <summary>Jobs 12 and 13: the update check and the file download, against the stock service
 ''' stand-in started on a free port, serving a folder of its own, with 1.2.0.0 as the latest version.</summary>
 Public Class StockServiceTests
     Implements IDisposable
 
-    Private ReadOnly mFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "lanlanix-stock-" & Guid.NewGuid().ToString("N"))).FullName
-    Private ReadOnly mProcess As Process
+    Private ReadOnly mService As StandIn
     Private ReadOnly mUrl As String
 
     Public Sub New()
@@ -14,19 +11,12 @@ Public Class StockServiceTests
         free.Start()
         Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
         free.Stop()
-        Dim info As New ProcessStartInfo("mono", String.Format("StockService.exe {0} ""{1}"" 1.2.0.0", port, mFolder))
-        info.WorkingDirectory = ProgramFolder
-        info.UseShellExecute = False
-        info.RedirectStandardOutput = True
-        mProcess = Process.Start(info)
-        mProcess.StandardOutput.ReadLine()
+        mService = New StandIn("StockService.exe", port.ToString(), "1.2.0.0")
         mUrl = "http://127.0.0.1:" & port & "/"
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        mProcess.Kill()
-        mProcess.WaitForExit()
-        Directory.Delete(mFolder, True)
+        mService.Dispose()
     End Sub
 
     <Fact>
@@ -43,8 +33,8 @@ Public Class StockServiceTests
     Public Sub DownloadFileFetchesTheServedFileWithProgressOrSaysWhyNot()
         Dim content(9999) As Byte
         Call New Random(7).NextBytes(content)
-        File.WriteAllBytes(Path.Combine(mFolder, "LanlaNix.cab"), content)
-        Dim local As String = Path.Combine(mFolder, "hentet.cab")
+        File.WriteAllBytes(Path.Combine(mService.Folder, "LanlaNix.cab"), content)
+        Dim local As String = Path.Combine(mService.Folder, "hentet.cab")
         Dim progress As New List(Of Integer)
         Dim record As CEFunctions.DownloadFileProgressEventHandler = Sub(p) progress.Add(p)
         AddHandler CEFunctions.DownloadFileProgress, record
@@ -58,7 +48,7 @@ Public Class StockServiceTests
         Assert.Equal(100, progress.Last())
         Assert.Equal(progress.OrderBy(Function(p) p), progress)
 
-        Assert.False(CEFunctions.DownloadFile(Path.Combine(mFolder, "mangler.cab"), mUrl & "mangler.cab"))
+        Assert.False(CEFunctions.DownloadFile(Path.Combine(mService.Folder, "mangler.cab"), mUrl & "mangler.cab"))
         Assert.StartsWith("Kunne ikke hente ned oppdatering (", CEFunctions.DownloadFileResult)
     End Sub
 End Class

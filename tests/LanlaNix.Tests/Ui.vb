@@ -20,7 +20,9 @@ Public Module Ui
         Next
         Answers.Clear()
         Problems.Clear()
-        File.Delete(DatabaseFile)
+        For Each part As String In {"", "-wal", "-shm"}
+            File.Delete(DatabaseFile & part)
+        Next
     End Sub
 
     ''' <summary>StartUpForm as the program starts it.</summary>

@@ -82,6 +82,11 @@ Public Class Form1
                     DataGrid1.TableStyles(0).GridColumnStyles(1).MappingName = "SizeColorName"
                     DataGrid1.TableStyles(0).GridColumnStyles(1).HeaderText = "Farge/størrelse"
                 End If
+                ' Mono's DataGrid reads a column's MappingName only when a list is bound, so the list is bound anew.
+                If mRegistrations.Count > 0 Then
+                    Me.DataGrid1.DataSource = Nothing
+                    Me.DataGrid1.DataSource = mRegistrations
+                End If
                 e.Handled = True
             Case Keys.F4 ' Close
                 Me.Close()
@@ -471,6 +476,8 @@ NoScan:
 EmptyScan:
         ' Mono's DataGrid takes the focus when it shows an added line; scans and quantities are typed here.
         Me.TextBox1.Focus()
+        ' Mono's DataGrid does not repaint a line whose count changed; it shows what was just stored.
+        Me.DataGrid1.Refresh()
     End Sub
 
     Private Sub UpdateCount(ByVal id As Integer, ByVal count As Decimal)
@@ -625,6 +632,8 @@ EmptyScan:
         ' The DataGrid matches a table style to its source by the list type's name. This must stay
         ' in step with the BindingList used as DataSource.
         style.MappingName = mRegistrations.GetType.Name
+        ' The table style has row headers of its own, and they govern once it is added.
+        style.RowHeadersVisible = Me.DataGrid1.RowHeadersVisible
         Dim col As DataGridTextBoxColumn
 
         col = New DataGridTextBoxColumn
@@ -669,6 +678,9 @@ EmptyScan:
             Me.Button2.Text = "Korrigering"
         End If
         mHandheldOrderLineId = 0
+        ' Quantity entry ends with the line it belonged to: the next entry is a new scan.
+        mCountMode = False
+        mCanAdd = False
         Me.Label2.Text = mScanText
         Me.TextBox1.Focus()
     End Sub

@@ -52,7 +52,11 @@ Public Class Form1Tests
         Stock()
         Dim frm As Form1 = Open(OrderType.SalesOrder)
         Assert.Equal("Funnet Skrue", Scan(frm, "7000000001001"))
+        ' The grid is to be painted anew with the merged count.
+        Dim stale As Boolean = False
+        AddHandler Named(Of DataGrid)(frm, "DataGrid1").Invalidated, Sub(s, e) stale = True
         Assert.Equal("Funnet Skrue", Scan(frm, "7000000001001"))
+        Assert.True(stale)
         Assert.Equal({New Object() {1, 101, DBNull.Value, 2D}}, Lines())
         Assert.Equal("Funnet Planke", Scan(frm, "1004"))
         Assert.Equal("Vare ikke funnet", Scan(frm, "999999"))
@@ -80,11 +84,14 @@ Public Class Form1Tests
                             Assert.Equal("Salgsordre - Kunde 7", Named(Of Label)(f, "Label1").Text)
                             Scan(f, "7000000000011")
                             Dim box As TextBox = Named(Of TextBox)(f, "TextBox1")
-                            Dim column As DataGridColumnStyle = Named(Of DataGrid)(f, "DataGrid1").TableStyles(0).GridColumnStyles(1)
+                            Dim grid As DataGrid = Named(Of DataGrid)(f, "DataGrid1")
+                            Dim column As DataGridColumnStyle = grid.TableStyles(0).GridColumnStyles(1)
+                            ' No row headers: Varenr, Navn and Ant side by side.
+                            Assert.InRange(grid.GetCellBounds(0, 2).Right, 0, grid.ClientSize.Width)
                             Press(box, Keys.F2)
-                            Assert.Equal({"Farge/størrelse", "SizeColorName"}, {column.HeaderText, column.MappingName})
+                            Assert.Equal({"Farge/størrelse", "Rød S"}, {column.HeaderText, grid(0, 1)})
                             Press(box, Keys.F2)
-                            Assert.Equal({"Navn", "ArticleName"}, {column.HeaderText, column.MappingName})
+                            Assert.Equal({"Navn", "Genser"}, {column.HeaderText, grid(0, 1)})
                             Press(box, Keys.F4)
                         End Sub)
         Click(menu, "Ordre")
@@ -187,11 +194,14 @@ Public Class Form1Tests
         Scan(frm, "1001")
         Click(frm, "Korriger")
         Assert.Equal(Color.Red, frm.BackColor)
+        ' Korriger ends quantity entry: a number is then a new scan.
+        Assert.Equal("Vare ikke funnet", Scan(frm, "3"))
         Scan(frm, "1001")
         Assert.Equal("Antall tastet", Scan(frm, "3"))
         Click(frm, "Avslutt korrigering")
         Assert.Equal(SystemColors.Control, frm.BackColor)
         Assert.Equal("Korrigering", Named(Of Button)(frm, "Button2").Text)
+        Assert.Equal({"1001 Skrue  -3", "1001 Skrue  1"}, Grid(frm))
         Assert.Equal({New Object() {1, 101, DBNull.Value, 1D}, New Object() {1, 101, DBNull.Value, -3D}}, Lines())
         frm.Close()
     End Sub

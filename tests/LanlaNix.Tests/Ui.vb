@@ -71,6 +71,10 @@ Public Module Ui
             inner.Start()
             Try
                 Answers.Dequeue().Value.Invoke(top)
+            Catch ex As Exception
+                ' A failed check inside a dialog closes it, so the test reports it instead of hanging.
+                Problems.Add(top.Text & ": " & ex.Message)
+                top.DialogResult = DialogResult.Cancel
             Finally
                 inner.Dispose()
             End Try

@@ -476,7 +476,7 @@ NoScan:
 EmptyScan:
         ' Mono's DataGrid takes the focus when it shows an added line; scans and quantities are typed here.
         Me.TextBox1.Focus()
-        ' Mono's DataGrid does not repaint a line whose count changed; it shows what was just stored.
+        ' Mono's DataGrid does not repaint a changed count by itself; refreshed, it shows what was just stored.
         Me.DataGrid1.Refresh()
     End Sub
 

@@ -234,7 +234,7 @@ Public Class StartUpForm
             End If
 
             ' vi har nå en server, og så må vi få parameterne for denne og sende data. 
-            Using SQLServerConnect As New System.Data.SqlClient.SqlConnection("Data Source=" & server & ";Initial Catalog=" & database & ";User Id=LanlaNix;Password=YOUR_PASSWORD;timeout=15")
+            Using SQLServerConnect As New System.Data.SqlClient.SqlConnection("Data Source=" & server & ";Initial Catalog=" & database & ";User Id=" & My.Settings.CentralUser & ";Password=" & My.Settings.CentralPassword & ";timeout=15")
                 Try
                     SQLServerConnect.Open()
                 Catch ex As Exception
@@ -503,7 +503,7 @@ Public Class StartUpForm
             End If
 
             ' vi har nå en server, og så må vi få parameterne for denne og sende data. 
-            Using SQLServerConnect As New System.Data.SqlClient.SqlConnection("Data Source=" & server & ";Initial Catalog=" & database & ";User Id=LanlaNix;Password=YOUR_PASSWORD;timeout=15")
+            Using SQLServerConnect As New System.Data.SqlClient.SqlConnection("Data Source=" & server & ";Initial Catalog=" & database & ";User Id=" & My.Settings.CentralUser & ";Password=" & My.Settings.CentralPassword & ";timeout=15")
                 Try
                     SQLServerConnect.Open()
                 Catch ex As System.Data.SqlClient.SqlException

@@ -52,8 +52,8 @@ Public Class Form1
     Private mRegistrations As New BindingList(Of Registration)
     Private mScanText As String = "Scan eller tast inn strekkode/varenr"
     ''' <summary>
-    ''' mCountLimit is still 999 when this field is initialised, so the text always says 1000.
-    ''' Form1_Load reads CountLimit later and does not change this text.
+    ''' mCountLimit is still 999 when this field is initialised; Form1_Load sets the text anew once it
+    ''' has read CountLimit.
     ''' </summary>
     Private mCountText As String = "Endre antall ved input under " & mCountLimit + 1 & vbNewLine & "eller scan/tast inn ny vare"
     ''' <summary>
@@ -345,10 +345,6 @@ ScanAgain:
                         Me.Label4.Text = "Funnet " & artName
                         Me.Label5.Text = nameToDisplay
                         Me.TextBox1.Text = String.Empty
-                        Me.Label2.Text = mCountText
-                        ' Quantity mode is switched on before the line is written. It is switched
-                        ' off again below when the scan was not a single unit.
-                        mCountMode = True
 
                         ' Insert database record
                         If mCanAdd AndAlso Math.Sign(mRegistrations(0).Count) = mSignFactor AndAlso mRegistrations(0).ArticleId = artId AndAlso mRegistrations(0).SizeColorId = sizeColorId Then
@@ -383,6 +379,11 @@ ScanAgain:
                             ' list is bound only once it has its first line.
                             Me.DataGrid1.DataSource = mRegistrations
                         End If
+
+                        Me.Label2.Text = mCountText
+                        ' Quantity mode is switched on once the line is written, for that line. It is
+                        ' switched off again below when the scan was not a single unit.
+                        mCountMode = True
 
                         ' Only a plain single-unit scan allows the next scan to be merged and
                         ' opens quantity entry. A weight label with any other count ends quantity
@@ -526,6 +527,7 @@ EmptyScan:
             pickOrderCommand.CommandText = "Select CountLimit from setup"
             Sqlce.Open()
             mCountLimit = pickOrderCommand.ExecuteScalar
+            mCountText = "Endre antall ved input under " & mCountLimit + 1 & vbNewLine & "eller scan/tast inn ny vare"
             CEFunctions.HideKeyboard()
             pickOrderCommand.CommandText = "Select Id, Name from Employees"
             Dim pickOrderReader As SqlCeDataReader = pickOrderCommand.ExecuteReader

@@ -201,8 +201,13 @@ Public Class Form1Tests
         Click(frm, "Avslutt korrigering")
         Assert.Equal(SystemColors.Control, frm.BackColor)
         Assert.Equal("Korrigering", Named(Of Button)(frm, "Button2").Text)
-        Assert.Equal({"1001 Skrue  -3", "1001 Skrue  1"}, Grid(frm))
-        Assert.Equal({New Object() {1, 101, DBNull.Value, 1D}, New Object() {1, 101, DBNull.Value, -3D}}, Lines())
+        ' Korrigering on and off between two scans of one item: the second is a line of its own.
+        Scan(frm, "1001")
+        Click(frm, "Korrigering")
+        Click(frm, "Avslutt korrigering")
+        Scan(frm, "1001")
+        Assert.Equal({"1001 Skrue  1", "1001 Skrue  1", "1001 Skrue  -3", "1001 Skrue  1"}, Grid(frm))
+        Assert.Equal({New Object() {1, 101, DBNull.Value, 1D}, New Object() {1, 101, DBNull.Value, -3D}, New Object() {1, 101, DBNull.Value, 1D}, New Object() {1, 101, DBNull.Value, 1D}}, Lines())
         frm.Close()
     End Sub
 End Class

@@ -132,15 +132,19 @@ Public Class CEFunctions
         ' The soft keyboard is shown for typing and hidden again whichever button closes the
         ' dialog.
         SipShowIM(1)
-        If InputForm.ShowDialog = DialogResult.OK Then
-            SipShowIM(0)
-            Return InputTextbox.Text
-        Else
-            SipShowIM(0)
-            ' Cancel returns Nothing, which lets a caller tell it apart from an empty string
-            ' given with OK.
-            Return Nothing
-        End If
+        Try
+            If InputForm.ShowDialog = DialogResult.OK Then
+                SipShowIM(0)
+                Return InputTextbox.Text
+            Else
+                SipShowIM(0)
+                ' Cancel returns Nothing, which lets a caller tell it apart from an empty string
+                ' given with OK.
+                Return Nothing
+            End If
+        Finally
+            InputForm.Dispose()
+        End Try
     End Function
 
     ''' <summary>
@@ -195,6 +199,7 @@ Public Class CEFunctions
                 intRequiredHeight += intLineHeight.Height
             End If
         Next
+        g.Dispose()
         MsgBoxLabel.Height = CType(intRequiredHeight, Integer)
 
         MsgBoxForm.Controls.Add(MsgBoxLabel)
@@ -213,6 +218,7 @@ Public Class CEFunctions
         MsgBoxForm.Height = MsgBoxForm.Height - MsgBoxForm.ClientSize.Height + MsgBoxButton.Bottom + 5
 
         MsgBoxForm.ShowDialog()
+        MsgBoxForm.Dispose()
 
     End Sub
 
@@ -284,12 +290,14 @@ Public Class CEFunctions
     End Function
 
     Public Shared Function DownloadFile(ByVal localFile As String, ByVal downloadUrl As String) As Boolean
+        Dim response As HttpWebResponse = Nothing
+        Dim fs As FileStream = Nothing
         Try
             Dim request As HttpWebRequest = WebRequest.Create(downloadUrl)
             request.Method = "GET"
-            Dim response As HttpWebResponse = request.GetResponse
+            response = request.GetResponse
             Dim stream As Stream = response.GetResponseStream
-            Dim fs As New FileStream(localFile, FileMode.Create)
+            fs = New FileStream(localFile, FileMode.Create)
             ' This declares 4097 bytes, and each Read may fill up to the full length.
             Dim buffer(4096) As Byte
             Dim r As Integer
@@ -302,8 +310,8 @@ Public Class CEFunctions
                 totalBytes += r
                 ' The percentage is bytes so far over Content-Length, and it is raised before
                 ' each chunk is written. For example, 4097 of 10000 bytes gives 40.97, which
-                ' rounds to 41.
-                RaiseEvent DownloadFileProgress(CType(totalBytes / response.ContentLength * 100, Integer))
+                ' rounds to 41. Without a Content-Length (-1) no percentage is known.
+                If response.ContentLength > 0 Then RaiseEvent DownloadFileProgress(CType(totalBytes / response.ContentLength * 100, Integer))
                 fs.Write(buffer, 0, r)
             End While
             stream.Close()
@@ -313,6 +321,10 @@ Public Class CEFunctions
             ' only.
             CEFunctions.DownloadFileResult = "Kunne ikke hente ned oppdatering (" & ex.Message & ")"
             Return False
+        Finally
+            ' A failure partway leaves neither the local file open nor the response unreleased.
+            If fs IsNot Nothing Then fs.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
         CEFunctions.DownloadFileResult = "Oppdatering hentet ned"
         Return True
@@ -443,7 +455,8 @@ Public Class CEFunctions
                 entry = System.Runtime.InteropServices.Marshal.PtrToStructure(result, GetType(IP_ADAPTER_INFO))
 
                 If entry.Type = Type Then
-                    ipAddr = System.Runtime.InteropServices.Marshal.PtrToStructure(entry.CurrentIpAddress, GetType(IP_ADDR_STRING))
+                    ' Without a current address the adapter's first listed address is read.
+                    ipAddr = If(entry.CurrentIpAddress = IntPtr.Zero, entry.IpAddressList, System.Runtime.InteropServices.Marshal.PtrToStructure(entry.CurrentIpAddress, GetType(IP_ADDR_STRING)))
                     ip = System.Text.Encoding.ASCII.GetString(ipAddr.IpAddress.Address, 0, Array.IndexOf(ipAddr.IpAddress.Address, CByte(0)))
                     If OnlyWithIpAddress = False OrElse ip <> "0.0.0.0" Then
 

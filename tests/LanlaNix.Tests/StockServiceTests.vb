@@ -50,5 +50,24 @@ Public Class StockServiceTests
 
         Assert.False(CEFunctions.DownloadFile(Path.Combine(mService.Folder, "mangler.cab"), mUrl & "mangler.cab"))
         Assert.StartsWith("Kunne ikke hente ned oppdatering (", CEFunctions.DownloadFileResult)
+
+        ' A server that breaks off partway: the download fails, and the next try can write the file.
+        Dim broken As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        broken.Start()
+        Dim server As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = broken.AcceptTcpClient()
+                    Dim stream As Net.Sockets.NetworkStream = client.GetStream()
+                    stream.Read(New Byte(4095) {}, 0, 4096)
+                    Dim head() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf & "2710" & vbCrLf)
+                    stream.Write(head, 0, head.Length)
+                    stream.Write(content, 0, 100)
+                End Using
+            End Sub)
+        Assert.False(CEFunctions.DownloadFile(local, "http://" & broken.LocalEndpoint.ToString() & "/LanlaNix.cab"))
+        server.Wait()
+        broken.Stop()
+        Assert.True(CEFunctions.DownloadFile(local, mUrl & "LanlaNix.cab"), CEFunctions.DownloadFileResult)
+        Assert.Equal(content, File.ReadAllBytes(local))
     End Sub
 End Class

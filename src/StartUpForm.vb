@@ -711,6 +711,7 @@ Public Class StartUpForm
                         ResultSet.Insert(newrecord)
                     Loop
                     artReader.Close()
+                    ResultSet.Close()
 
 
                     ' størrelse

@@ -553,9 +553,9 @@ EmptyScan:
                     Exit Sub
                 End If
             ElseIf employeeValues.Count = 1 Then
-                Dim demp(0 To employeeValues.Count - 1) As Integer
-                employeeValues.Keys.CopyTo(demp, 0)
-                mEmployeeId = demp(0)
+                Dim employeeIds(0 To employeeValues.Count - 1) As Integer
+                employeeValues.Keys.CopyTo(employeeIds, 0)
+                mEmployeeId = employeeIds(0)
                 mEmployeeName = employeeValues(mEmployeeId)
             Else
                 CEFunctions.MessageBox("Fant ingen medarbeidere i databasen" & vbNewLine & vbNewLine & "Avslutter...", "Lag medarbeidere", MessageBoxIcon.Exclamation)

@@ -199,7 +199,6 @@ Public Class StartUpForm
         Dim server As String = Nothing
         Dim database As String = Nothing
         Dim description As String = Nothing
-        Dim sql As String
 
         connectString = "Data Source=" & DatabaseFile & ";" & "Persist Security Info=False;"
 
@@ -459,7 +458,7 @@ Public Class StartUpForm
         Dim connectString As String
         Dim server As String = Nothing
         Dim database As String = Nothing
-        Dim Index As Integer
+        Dim Articles As Integer
         Dim Employees As Integer
         Dim Colors As Integer
         Dim Sizes As Integer
@@ -544,7 +543,7 @@ Public Class StartUpForm
                 ' vi har nå en server, og så må vi få oversikten over antall elementer som behøver oppdatering.
                 Try
                     SqlCmd.CommandText = "Select count(*) from articles where LastUpdate>@LastUpdate"
-                    Index = SqlCmd.ExecuteScalar()
+                    Articles = SqlCmd.ExecuteScalar()
 
                     SqlCmd.CommandText = "Select count(*) from SizeColors where ArticleId in (select articleid from articles where LastUpdate>@LastUpdate)"
                     SizeColors = SqlCmd.ExecuteScalar()
@@ -570,8 +569,8 @@ Public Class StartUpForm
                 ' The counts must match the rows read later, because Value must stay within
                 ' Maximum. Example: 120 articles + 300 size/colours + 400 EAN + 10 sizes + 15
                 ' colours + 8 employees gives 853.
-                ProgressBar2.Maximum = Index + Colors + Ean + Employees + SizeColors + Sizes
-                ProgressBar1.Maximum = Index
+                ProgressBar2.Maximum = Articles + Colors + Ean + Employees + SizeColors + Sizes
+                ProgressBar1.Maximum = Articles
 
                 ' varer
                 SqlCmd.CommandText = "Select ArticleId, ArticleNo, Name, UseSizeColor, Status from articles where LastUpdate>@LastUpdate"
@@ -592,9 +591,9 @@ Public Class StartUpForm
                     Dim update As Boolean = ResultSet.HasRows
 
                     If update Then
-                        Label1.Text = "Oppdaterer varer (" & Index & ")"
+                        Label1.Text = "Oppdaterer varer (" & Articles & ")"
                     Else
-                        Label1.Text = "Legger inn varer (" & Index & ")"
+                        Label1.Text = "Legger inn varer (" & Articles & ")"
                     End If
                     Label1.Refresh()
                     ProgressBar1.Value = 0

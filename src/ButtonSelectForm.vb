@@ -45,9 +45,8 @@ Public Class ButtonSelectForm
             Dim height As Integer
             Dim width As Integer
 
-            ' Row count, not pixel height: one row per 60 pixels, and CInt rounds (269 / 60 = 4.48
-            ' gives 4 rows).
-            Dim rowHeight As Integer = CInt(Me.ClientSize.Height / 60)
+            ' One row per 60 pixels, and CInt rounds (269 / 60 = 4.48 gives 4 rows).
+            Dim rows As Integer = CInt(Me.ClientSize.Height / 60)
 
             If mOneColumn then 
                  cols = 1
@@ -55,18 +54,18 @@ Public Class ButtonSelectForm
             cols = CInt(Me.ClientSize.Width / 100)
             End If
             width = CInt(Me.ClientSize.Width / cols)
-            height = CInt(Me.ClientSize.Height / rowHeight)
+            height = CInt(Me.ClientSize.Height / rows)
             Dim parent As Control = Me
             Dim pnl As Panel = Nothing
             ' Paging starts only when the choices outnumber the cells, e.g. 2 columns × 4 rows =
             ' 8.
-            If mValues.Count > cols * rowHeight Then
+            If mValues.Count > cols * rows Then
                 pnl = New Panel
                 pnl.AutoScroll = True
                 ' Leave room for the vertical scrollbar so the buttons are not hidden under it.
                 width = CInt((Me.ClientSize.Width - CEFunctions.GetSystemMetrics(CEFunctions.SystemMetric.SM_CXVSCROLL)) / cols)
                 ' The panel shows one row fewer, leaving the bottom row for the next-page button.
-                pnl.Height = (rowHeight - 1) * height
+                pnl.Height = (rows - 1) * height
                 pnl.Width = Me.Width
                 Me.Controls.Add(pnl)
                 parent = pnl
@@ -76,7 +75,7 @@ Public Class ButtonSelectForm
                 pnldn.Width = Me.Width
                 pnldn.Text = "* Neste side * "
                 pnldn.Tag = pnl
-                AddHandler pnldn.Click, AddressOf PdDnClick
+                AddHandler pnldn.Click, AddressOf PageDownClick
                 Me.Controls.Add(pnldn)
 
             End If
@@ -116,14 +115,14 @@ Public Class ButtonSelectForm
         Dim btn As Button = CType(sender, Button)
         mValue = CInt(btn.Tag)
     End Sub
-    Private Sub PdDnClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub PageDownClick(ByVal sender As Object, ByVal e As EventArgs)
         Dim btn As Button = CType(sender, Button)
         Dim pnl As Panel = CType(btn.Tag, Panel)
         ' Largest scroll offset is content height minus visible height; AutoScrollPosition.Y reads
         ' as a negative number, so it is negated before comparing. At the bottom, paging wraps to
         ' the top.
-        Dim min As Integer = CInt(pnl.Tag - pnl.Height)
-        If -pnl.AutoScrollPosition.Y = min Then
+        Dim maxOffset As Integer = CInt(pnl.Tag - pnl.Height)
+        If -pnl.AutoScrollPosition.Y = maxOffset Then
             pnl.AutoScrollPosition = New Point(0, 0)
         Else
             pnl.AutoScrollPosition = New Point(0, 0 - pnl.AutoScrollPosition.Y + pnl.Height)

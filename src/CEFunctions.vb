@@ -188,19 +188,19 @@ Public Class CEFunctions
         'Compute height:
         Dim g As Graphics = MsgBoxForm.CreateGraphics
         Dim strLines() As String = Prompt.Split(vbCr)
-        Dim intLineHeight As SizeF = g.MeasureString(strLines(0), MsgBoxLabel.Font)
-        Dim intRequiredHeight As Single = 0
-        Dim intRequiredWidth As Single
+        Dim lineSize As SizeF = g.MeasureString(strLines(0), MsgBoxLabel.Font)
+        Dim requiredHeight As Single = 0
+        Dim requiredWidth As Single
         For Each strLine As String In strLines
-            intRequiredWidth = g.MeasureString(strLine, MsgBoxLabel.Font).Width
-            If intRequiredWidth > MsgBoxLabel.Width - 5 Then
-                intRequiredHeight += intLineHeight.Height * Math.Ceiling(intRequiredWidth / (MsgBoxLabel.Width - 5))
+            requiredWidth = g.MeasureString(strLine, MsgBoxLabel.Font).Width
+            If requiredWidth > MsgBoxLabel.Width - 5 Then
+                requiredHeight += lineSize.Height * Math.Ceiling(requiredWidth / (MsgBoxLabel.Width - 5))
             Else
-                intRequiredHeight += intLineHeight.Height
+                requiredHeight += lineSize.Height
             End If
         Next
         g.Dispose()
-        MsgBoxLabel.Height = CType(intRequiredHeight, Integer)
+        MsgBoxLabel.Height = CType(requiredHeight, Integer)
 
         MsgBoxForm.Controls.Add(MsgBoxLabel)
 
@@ -394,8 +394,8 @@ Public Class CEFunctions
         ' leading ID bytes start, the Int32 at 12 is where the trailing bytes start, and the
         ' Int32 at 16 is how many trailing bytes there are.
         Dim idStartOffset As Integer = BitConverter.ToInt32(OutputBuff, 4)
-        Dim idVendorPrefix As Integer = BitConverter.ToInt32(OutputBuff, 12)
-        Dim idSerialNum As Integer = BitConverter.ToInt32(OutputBuff, 16)
+        Dim idTrailingOffset As Integer = BitConverter.ToInt32(OutputBuff, 12)
+        Dim idTrailingLength As Integer = BitConverter.ToInt32(OutputBuff, 16)
 
         Dim DeviceID As New StringBuilder()
 
@@ -407,7 +407,7 @@ Public Class CEFunctions
             BitConverter.ToInt16(OutputBuff, idStartOffset + 6), _
             BitConverter.ToInt16(OutputBuff, idStartOffset + 8)))
 
-        For offset As Integer = idVendorPrefix To idVendorPrefix + idSerialNum - 1
+        For offset As Integer = idTrailingOffset To idTrailingOffset + idTrailingLength - 1
             DeviceID.Append(String.Format("{0:X2}", OutputBuff(offset)))
         Next
 
@@ -476,7 +476,7 @@ Public Class CEFunctions
                     End If
                 End If
 
-                result = CType(entry.[Next], IntPtr)
+                result = entry.[Next]
 
             Loop While Not result = IntPtr.Zero
 

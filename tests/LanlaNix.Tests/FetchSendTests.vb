@@ -1,4 +1,4 @@
-''' <summary>Jobs 4 and 5: "Hent data" and "Send data" on the start menu against the central stand-in.</summary>
+''' <summary>"Hent data" and "Send data" on the start menu against the central stand-in.</summary>
 Public Class FetchSendTests
 
     Private Shared Sub SetUp(ByVal server As String, Optional ByVal database As String = "central.db")

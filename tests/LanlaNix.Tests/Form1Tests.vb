@@ -1,4 +1,4 @@
-''' <summary>Jobs 6 to 9: the registration screen as the program opens it, with local master data.</summary>
+''' <summary>The registration screen as the program opens it, with local master data.</summary>
 Public Class Form1Tests
 
     ''' <summary>Setup, two employees, sizes and a colour, and articles of every kind a scan meets:
@@ -212,7 +212,7 @@ Public Class Form1Tests
     End Sub
 End Class
 
-''' <summary>Job 10: the choice dialog.</summary>
+''' <summary>The choice dialog.</summary>
 Public Class ButtonSelectFormTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Job 1 and 2: the start menu, the local database it creates and upgrades, its keys.</summary>
+''' <summary>The start menu, the local database it creates and upgrades, its keys.</summary>
 Public Class StartTests
 
     <Fact>
@@ -46,7 +46,7 @@ Public Class StartTests
         Assert.Null(CEFunctions.GetFirstMacAddress(CEFunctions.AdapterType.MIB_IF_TYPE_LOOPBACK, False))
     End Sub
 
-    ''' <summary>Job 14: the device calls reach the device stand-in (a missing export would throw).</summary>
+    ''' <summary>The device calls reach the device stand-in (a missing export would throw).</summary>
     <Fact>
     Public Sub DeviceCallsRunThroughTheDeviceStandIn()
         Assert.Matches("^[0-9A-F]{8}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]{4}-[0-9A-F]*$", CEFunctions.GetDeviceID())
@@ -60,7 +60,7 @@ Public Class StartTests
     End Sub
 End Class
 
-''' <summary>Job 3: the setup dialog F3 opens edits the Setup row that fetch, send and Form1 read.</summary>
+''' <summary>The setup dialog F3 opens edits the Setup row that fetch, send and Form1 read.</summary>
 Public Class SetupTests
 
     <Fact>

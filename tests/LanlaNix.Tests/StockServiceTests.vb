@@ -1,4 +1,4 @@
-''' <summary>Jobs 12 and 13: the update check and the file download, against the stock service
+''' <summary>The update check and the file download, against the stock service
 ''' stand-in started on a free port, serving a folder of its own, with 1.2.0.0 as the latest version.</summary>
 Public Class StockServiceTests
     Implements IDisposable
